@@ -1,0 +1,15 @@
+Option Strict On
+
+Imports NUnit.Framework
+
+<TestFixture()> _
+Public Class TestIBox_UT
+
+    <Test()> _
+    Public Sub TestIV()
+        Dim key As New IBox
+        Dim result As String = key.ProductDescription
+        Assert.AreEqual("YOUR_ENCRYPTION_IV", result)
+    End Sub
+
+End Class

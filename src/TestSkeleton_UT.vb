@@ -1,0 +1,15 @@
+Option Strict On
+
+Imports NUnit.Framework
+
+<TestFixture()> _
+Public Class TestSkeleton_UT
+
+    <Test()> _
+    Public Sub TestKey()
+        Dim key As New Skeleton
+        Dim result As String = key.ProductDescription
+        Assert.AreEqual("YOUR_ENCRYPTION_KEY", result)
+    End Sub
+
+End Class
