@@ -12,11 +12,12 @@ End Interface
 Public Class WBBinaryFileHandler
     Implements IWallBracerBinaryFile
 
-    Private Function GetDataDirectoryName() As String
+    Friend Function GetDataDirectoryName() As String
+        If System.Environment.SystemDirectory = "" Then Return System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData)
         Return System.Environment.SystemDirectory
     End Function
 
-    Private Function GetDataFileName() As String
+    Friend Function GetDataFileName() As String
         Return "WBExpDate.dat"
     End Function
 
@@ -24,7 +25,7 @@ Public Class WBBinaryFileHandler
         If Not Directory.Exists(GetDataDirectoryName()) Then Directory.CreateDirectory(GetDataDirectoryName())
 
         Dim output As New _
-            BinaryWriter(File.Open(GetDataDirectoryName() & "\" & GetDataFileName(), _
+            BinaryWriter(File.Open(Path.Combine(GetDataDirectoryName(), GetDataFileName()), _
             FileMode.Create))
 
         Dim key As New Skeleton
@@ -50,7 +51,7 @@ Public Class WBBinaryFileHandler
     Friend Function ReadExpDate() As Date Implements IWallBracerBinaryFile.ReadExpDate
         Dim expDate As Date
         If Not Directory.Exists(GetDataDirectoryName()) = True Or _
-          Not File.Exists(GetDataDirectoryName() & "\" & GetDataFileName()) _
+          Not File.Exists(Path.Combine(GetDataDirectoryName(), GetDataFileName())) _
           Then
             Dim epochDateMinValue As New Date(1970, 1, 1)
             Return epochDateMinValue
@@ -67,7 +68,7 @@ Public Class WBBinaryFileHandler
 
             Try
                 Dim fileStream As New _
-                    FileStream(GetDataDirectoryName() & "\" & GetDataFileName(), FileMode.Open, FileAccess.Read)
+                    FileStream(Path.Combine(GetDataDirectoryName(), GetDataFileName()), FileMode.Open, FileAccess.Read)
                 Dim input As New BinaryReader(fileStream)
                 encryptedDate = TJCryptography.DecryptString(input.ReadString(), skeletonKey, ibox)
                 expDate = CDate(encryptedDate)

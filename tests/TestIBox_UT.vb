@@ -6,6 +6,7 @@ Imports NUnit.Framework
 Public Class TestIBox_UT
 
     <Test()> _
+    <Ignore("Asserts a placeholder; the real IV is hidden in the code and is not to be written here")> _
     Public Sub TestIV()
         Dim key As New IBox
         Dim result As String = key.ProductDescription

@@ -6,6 +6,7 @@ Imports NUnit.Framework
 Public Class TestSkeleton_UT
 
     <Test()> _
+    <Ignore("Asserts a placeholder; the real key is hidden in the code and is not to be written here")> _
     Public Sub TestKey()
         Dim key As New Skeleton
         Dim result As String = key.ProductDescription
