@@ -8,8 +8,8 @@ Public Class TestIBox_UT
     <Test()> _
     <Ignore("Asserts a placeholder; the real IV is hidden in the code and is not to be written here")> _
     Public Sub TestIV()
-        Dim key As New IBox
-        Dim result As String = key.ProductDescription
+        Dim iv As New IBox
+        Dim result As String = iv.ProductDescription
         Assert.AreEqual("YOUR_ENCRYPTION_IV", result)
     End Sub
 
